@@ -5,7 +5,7 @@ Module MTimeCheck
     Public Const PROGRAM_ID As String = "BTKIT0010100SWCK2010" '固有コードを引数指定して官署市
 
 #Region "Btransform Auth Module Dll"
-    Private Declare Function sShowCountDownDialog Lib "btm64si.dll" (ByRef szProgramID As String, ByRef sMode As String) As Boolean
+    Friend Declare Function sShowCountDownDialog Lib "btm64si.dll" (ByRef szProgramID As String, ByRef sMode As String) As Boolean
     Private Declare Function swRegularLicenseCheck2 Lib "btm64si.dll" (ByRef szProgramID As String) As Boolean
     Private Declare Function sEnviromentInitialize Lib "btm64si.dll" (ByRef szProgramID As String, ByRef szTrialOnly As String, ByRef szTarget As String, ByRef szUseDay As String) As Boolean
 #End Region

@@ -34,6 +34,40 @@ Public Class ResultDataClass
 End Class
 
 ''' <summary>
+''' A feature's name and the feature data of its sub-features, in tree order.
+''' </summary>
+Public Class FeatureDataClass
+    Public Sub New(ByVal FeatName As String)
+        _FeatName = FeatName
+    End Sub
+
+    Private _FeatName As String
+    Public ReadOnly Property FeatName As String
+        Get
+            Return _FeatName
+        End Get
+    End Property
+
+    Private _SubFeatureList As New List(Of FeatureDataClass)
+    Public ReadOnly Property SubFeatureCount As Integer
+        Get
+            Return _SubFeatureList.Count
+        End Get
+    End Property
+
+    Public ReadOnly Property SubFeatureArr As FeatureDataClass()
+        Get
+            Return _SubFeatureList.ToArray
+        End Get
+    End Property
+
+    Public Sub AddSubFeat(ByVal SubFeat As FeatureDataClass)
+        _SubFeatureList.Add(SubFeat)
+    End Sub
+
+End Class
+
+''' <summary>
 ''' CSV helpers. CSV writes the bare field, CCSV writes the separator comma before the field and
 ''' CSVC writes it after. Example: AppendCSVC("a").AppendCSV("b") gives a,b.
 ''' </summary>
