@@ -10,27 +10,22 @@ Module Ckit
 
     ''' <summary>残期間表示: the licence module's countdown display of the remaining period.</summary>
     Public Sub Lkcheck()
-        Try
-            If MTimeCheck.sShowCountDownDialog(MTimeCheck.PROGRAM_ID, "0") Then
-                Exit Sub
-            End If
-        Catch
-        End Try
-        ShowRefusal()
+        CallLicenceModule(Function() MTimeCheck.sShowCountDownDialog(MTimeCheck.PROGRAM_ID, "0"))
     End Sub
 
     ''' <summary>ライセンス返却: hands the licence back through the licence module.</summary>
     Public Sub Henkyaku()
+        CallLicenceModule(Function() sReturnLicense(MTimeCheck.PROGRAM_ID))
+    End Sub
+
+    ''' <summary>Shows the licence refusal when the module's call fails or answers False.</summary>
+    Private Sub CallLicenceModule(ByVal licenceCall As Func(Of Boolean))
         Try
-            If sReturnLicense(MTimeCheck.PROGRAM_ID) Then
+            If licenceCall() Then
                 Exit Sub
             End If
         Catch
         End Try
-        ShowRefusal()
-    End Sub
-
-    Private Sub ShowRefusal()
         MsgBox("ライセンスの取得ができないため実行できません。", MsgBoxStyle.Exclamation, "ＣＡＤ便利ツール")
     End Sub
 End Module
