@@ -26,6 +26,12 @@ Namespace SolidWorks.Interop.sldworks
             Return Threading.Interlocked.Increment(_lastId)
         End Function
 
+        ''' <summary>The item after the one that matches, or Nothing when none matches or it is the last.</summary>
+        Function ItemAfter(Of T As Class)(ByVal items As List(Of T), ByVal match As Predicate(Of T)) As T
+            Dim index As Integer = items.FindIndex(match)
+            Return If(index >= 0 AndAlso index + 1 < items.Count, items(index + 1), Nothing)
+        End Function
+
         Sub Register()
             ExtensibleClassFactory.RegisterObjectCreationCallback(Function(aggregator) Marshal.GetIUnknownForObject(New ComInner()))
         End Sub

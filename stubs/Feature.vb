@@ -63,8 +63,7 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         Public Function GetNextDisplayDimension(ByVal DisplayDim As Object) As Object
-            Dim index As Integer = _displayDimensions.FindIndex(Function(d) d.Id() = CType(DisplayDim, DisplayDimension).Id())
-            Return If(index >= 0 AndAlso index + 1 < _displayDimensions.Count, _displayDimensions(index + 1), Nothing)
+            Return ComObject.ItemAfter(_displayDimensions, Function(d) d.Id() = CType(DisplayDim, DisplayDimension).Id())
         End Function
 
         ''' <summary>The dimension of this feature by its name, case ignored.</summary>
@@ -88,8 +87,7 @@ Namespace SolidWorks.Interop.sldworks
         End Sub
 
         Friend Function SubFeatureAfter(ByVal subFeature As Feature) As Feature
-            Dim index As Integer = _subFeatures.FindIndex(Function(f) f.Id() = subFeature.Id())
-            Return If(index >= 0 AndAlso index + 1 < _subFeatures.Count, _subFeatures(index + 1), Nothing)
+            Return ComObject.ItemAfter(_subFeatures, Function(f) f.Id() = subFeature.Id())
         End Function
 
         Friend Function IsDimensionNameTaken(ByVal name As String, ByVal except As Dimension) As Boolean

@@ -126,8 +126,7 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         Friend Function FeatureAfter(ByVal feat As Feature) As Feature
-            Dim index As Integer = _features.FindIndex(Function(f) f.Id() = feat.Id())
-            Return If(index >= 0 AndAlso index + 1 < _features.Count, _features(index + 1), Nothing)
+            Return ComObject.ItemAfter(_features, Function(f) f.Id() = feat.Id())
         End Function
 
         Friend Function Title() As String
