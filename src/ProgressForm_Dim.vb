@@ -147,8 +147,8 @@ Public Class ProgressForm_Dim
                                 Else
                                     ' Tries up to 100 suffixed names of the form old name, "_",
                                     ' 14-digit timestamp, "_", counter. If all 100 are in the set,
-                                    ' the name stays unchanged, and the check below records it as
-                                    ' an error.
+                                    ' or the temporary rename does not take, the name stays
+                                    ' unchanged, and the check below records it as an error.
                                     For i As Integer = 1 To 100
                                         ' 元の寸法名に「_日付_連番」を付けた文字列を作る
                                         dummyDimName = oldDimName & "_" & utcString & "_" & i.ToString
@@ -156,22 +156,22 @@ Public Class ProgressForm_Dim
                                             ' 一時的に名前を変更する
                                             swDim.Name = dummyDimName
                                             ' 一時的に変更した寸法名をKeyに、変更前の寸法名と変更後の寸法名をValueにする
-                                            avoidConflictDimKeyValueDic.Add(dummyDimName, FeatDimPair)
+                                            If swDim.Name = dummyDimName Then avoidConflictDimKeyValueDic.Add(dummyDimName, FeatDimPair)
                                             Exit For
                                         End If
                                     Next
-                                    ' それでもダメならエラーリストに追加
-                                    ' 名前が変わっていない場合もエラーリストに追加
-                                    If swDim.Name = oldDimName Then
-                                        ' 失敗したらその文字列のkey,value情報をErrorFeatDicに追加
-                                        ' 対象のフィーチャーがすでにErrorFeatDicに含まれるものならerrDimDicの要素を追加するだけ
-                                        If Not errFeatDimDic.TryGetValue(oldFeatName, errDimDic) Then
-                                            errDimDic = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                                            errFeatDimDic.Add(oldFeatName, errDimDic)
-                                        End If
-                                        errDimDic.Add(strKey, NewDimName)
-                                        errFeatNameList.Add("フィーチャー" & oldFeatName & "の寸法" & strKey & "の名前が変更できません。")
+                                End If
+                                ' それでもダメならエラーリストに追加
+                                ' 名前が変わっていない場合もエラーリストに追加
+                                If swDim.Name = oldDimName Then
+                                    ' 失敗したらその文字列のkey,value情報をErrorFeatDicに追加
+                                    ' 対象のフィーチャーがすでにErrorFeatDicに含まれるものならerrDimDicの要素を追加するだけ
+                                    If Not errFeatDimDic.TryGetValue(oldFeatName, errDimDic) Then
+                                        errDimDic = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                                        errFeatDimDic.Add(oldFeatName, errDimDic)
                                     End If
+                                    errDimDic.Add(strKey, NewDimName)
+                                    errFeatNameList.Add("フィーチャー" & oldFeatName & "の寸法" & strKey & "の名前が変更できません。")
                                 End If
                             Catch err As Exception
                                 ' 失敗したらその文字列のkey,value情報をErrorFeatDicに追加
@@ -227,7 +227,7 @@ Public Class ProgressForm_Dim
                                 Try
                                     oldDimName = swDim.Name
                                     ' If the new name is rejected, the dimension is moved back to
-                                    ' its parameter key. It is not recorded as an error.
+                                    ' its parameter key and recorded as an error.
                                     swDim.Name = NewDimName
                                     ' 意図通り変更された？
                                     If swDim.Name = oldDimName Then
@@ -236,6 +236,12 @@ Public Class ProgressForm_Dim
                                             ' 元の寸法名に戻す
                                             swDim.Name = ConflictPair.Value.Key
                                         End If
+                                        If Not errFeatDimDic.TryGetValue(oldFeatName, errDimDic) Then
+                                            errDimDic = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                                            errFeatDimDic.Add(oldFeatName, errDimDic)
+                                        End If
+                                        errDimDic.Add(ConflictPair.Value.Key, NewDimName)
+                                        errFeatNameList.Add("フィーチャー" & oldFeatName & "の寸法" & ConflictPair.Value.Key & "の名前が変更できません。")
                                     End If
                                 Catch err As Exception
                                     ' 失敗したらその文字列のkey,value情報をErrorFeatDicに追加

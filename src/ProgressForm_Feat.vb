@@ -207,12 +207,15 @@ Public Class ProgressForm_Feat
                             swFeat.Name = sValue
 
                             ' If the wanted name still does not take, the feature goes back to its
-                            ' original name rather than keeping the temporary one.
+                            ' original name rather than keeping the temporary one, and the entry
+                            ' counts as an error.
                             If swFeat.Name = sPreName Then
 
                                 If swFeat.Name <> kvp.Value.Key Then
                                     swFeat.Name = kvp.Value.Key
                                 End If
+                                ErrorDic.Add(kvp.Value.Key, kvp.Value.Value)
+                                ErrorStrList.Add("フィーチャー" & kvp.Value.Key & "の名前が変更できません。")
 
                             End If
 

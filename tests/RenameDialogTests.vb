@@ -18,6 +18,16 @@ Public Class RenameDialogTests
         Return CType(Part(swApp).FeatureByName(name), Feature)
     End Function
 
+    Private Shared Function DimNames(ByVal swApp As SldWorks, ByVal feature As String) As List(Of String)
+        Dim names As New List(Of String)
+        Dim disp As DisplayDimension = CType(Feat(swApp, feature).GetFirstDisplayDimension(), DisplayDimension)
+        Do Until disp Is Nothing
+            names.Add(disp.GetDimension2(0).Name)
+            disp = CType(Feat(swApp, feature).GetNextDisplayDimension(disp), DisplayDimension)
+        Loop
+        Return names
+    End Function
+
     <Fact>
     Public Sub ListsFeaturesFromTheFirstRefPlaneAndTheirDimensions()
         Using dlg As FtDmRenameDialog = ShowDialog(OpenPart(PartLines))
@@ -72,18 +82,33 @@ Public Class RenameDialogTests
     End Sub
 
     <Fact>
-    Public Sub SwapsTwoDimensionNamesOfAFeature()
+    Public Sub SwapsDimensionNamesAndReportsThoseThatDoNotTake()
         Dim swApp As SldWorks = OpenPart(PartLines)
         Using dlg As FtDmRenameDialog = ShowDialog(swApp)
             Find(Of TabControl)(dlg, "tclFtDmTab").SelectedIndex = 1
             Type(dlg, "dgvDim", "D1@Sketch1", "D2", "D2@Sketch1", "D1")
             Assert.Equal({Title & "寸法名の変更が終了しました。"}, Click(dlg, "btnRename"))
 
-            Dim sketch As Feature = Feat(swApp, "Sketch1")
-            Dim first As DisplayDimension = CType(sketch.GetFirstDisplayDimension(), DisplayDimension)
-            Assert.Equal("D2", first.GetDimension2(0).Name)
-            Assert.Equal("D1", CType(sketch.GetNextDisplayDimension(first), DisplayDimension).GetDimension2(0).Name)
+            Assert.Equal({"D2", "D1"}, DimNames(swApp, "Sketch1"))
             Assert.Equal({"D2@Sketch1", "D1@Sketch1", "D1@Boss-Extrude1", "D1@Sketch2", "D1@Cut-Extrude1"}, Column(dlg, "dgvDim"))
+        End Using
+
+        ' After the listing, Sketch1's D3 takes the name Y, and Sketch2's X0 to X5 the temporary
+        ' names that D1@Sketch2 would be parked under in the next seconds.
+        swApp = OpenPart("Front Plane|RefPlane", "Sketch1|ProfileFeature|D1|D2|D3", "Sketch2|ProfileFeature|D1|D2|X0|X1|X2|X3|X4|X5")
+        Using dlg As FtDmRenameDialog = ShowDialog(swApp)
+            Find(Of TabControl)(dlg, "tclFtDmTab").SelectedIndex = 1
+            Dim listed As String() = Column(dlg, "dgvDim")
+            Type(dlg, "dgvDim", "D1@Sketch1", "D2", "D2@Sketch1", "Y", "D1@Sketch2", "D2", "D2@Sketch2", "D1")
+            CType(Feat(swApp, "Sketch1").Parameter("D3"), Dimension).Name = "Y"
+            For k As Integer = 0 To 5
+                CType(Feat(swApp, "Sketch2").Parameter("X" & k), Dimension).Name = "D1_" & Now.AddSeconds(k).ToString("yyyyMMddHHmmss") & "_1"
+            Next
+            Assert.Equal({Title & "寸法名の変更が終了しました。" & vbCrLf & "名前を変更できなかった寸法があります。"}, Click(dlg, "btnRename"))
+
+            Assert.Equal({"D1", "D2", "Y"}, DimNames(swApp, "Sketch1"))
+            Assert.Equal({"D1", "D2"}, DimNames(swApp, "Sketch2").Take(2))
+            Assert.Equal(listed, Column(dlg, "dgvDim"))
         End Using
     End Sub
 
@@ -129,11 +154,14 @@ Public Class RenameDialogTests
         File.WriteAllText(log, "")
         Using dlg As FtDmRenameDialog = ShowDialog(swApp, log)
             Feat(swApp, "Boss-Extrude1").Name = "Renamed"
-            Type(dlg, "dgvFeat", "Boss-Extrude1", "Base")
+            Type(dlg, "dgvFeat", "Boss-Extrude1", "Base", "Cut-Extrude1", "Renamed")
             Assert.Equal({Title & "フィーチャー名の変更処理が終了しました。" & vbCrLf & "名前を変更できなかったフィーチャーがあります。"},
                          Click(dlg, "btnRename"))
             Assert.Contains("フィーチャーBoss-Extrude1の名前が変更できません。", File.ReadAllText(log))
+            Assert.Contains("フィーチャーCut-Extrude1の名前が変更できません。", File.ReadAllText(log))
             Assert.Equal("Boss-Extrude1", Column(dlg, "dgvFeat")(3))
+            Assert.Equal("Cut-Extrude1", Column(dlg, "dgvFeat")(5))
+            Assert.NotNull(Feat(swApp, "Cut-Extrude1"))
         End Using
 
         Dim missing As String = TempPath("missing.log")
