@@ -58,10 +58,12 @@ Partial Public Class SwAddin
             addinkey.SetValue(Nothing, 0)
             addinkey.SetValue("Description", SWattr.Description)
             addinkey.SetValue("Title", SWattr.Title)
+            addinkey.Close()
 
             keyname = "Software\SolidWorks\AddInsStartup\{" & t.GUID.ToString() & "}"
             addinkey = hkcu.CreateSubKey(keyname)
             addinkey.SetValue(Nothing, SWattr.LoadAtStartup, Microsoft.Win32.RegistryValueKind.DWord)
+            addinkey.Close()
         Catch nl As System.NullReferenceException
             Console.WriteLine("There was a problem registering this dll: SWattr is null.\n " & nl.Message)
             MessageBox.Show("There was a problem registering this dll: SWattr is null.\n" & nl.Message)
@@ -73,8 +75,8 @@ Partial Public Class SwAddin
     End Sub
 
     ''' <summary>
-    ''' DeleteSubKey throws if the key is absent. The HKCU key is then not deleted, because the
-    ''' exception skips it.
+    ''' An absent HKLM key is passed over, so the HKCU key is still deleted. DeleteSubKey throws if
+    ''' the HKCU key is absent.
     ''' </summary>
     <ComUnregisterFunction()> _
     Public Shared Sub UnregisterFunction(ByVal t As Type)
@@ -86,7 +88,7 @@ Partial Public Class SwAddin
             hkcu = Microsoft.Win32.Registry.CurrentUser
 
             keyname = "SOFTWARE\SolidWorks\Addins\{" & t.GUID.ToString() & "}"
-            hklm.DeleteSubKey(keyname)
+            hklm.DeleteSubKey(keyname, False)
 
             keyname = "Software\SolidWorks\AddInsStartup\{" & t.GUID.ToString() & "}"
             hkcu.DeleteSubKey(keyname)
@@ -144,6 +146,7 @@ Partial Public Class SwAddin
                 ' A retry between 0.5 and 30 seconds after the last refusal returns False without
                 ' showing the message again.
                 If iStartDelay.TotalSeconds >= 0.5 And iStartDelay.TotalSeconds <= 30 Then
+                    keyLic.Close()
                     Return False
                 End If
             End If
@@ -162,9 +165,11 @@ Partial Public Class SwAddin
                 ' Stamping the time after the message is what lets the 30-second window above
                 ' suppress repeats.
                 keyLic.SetValue("99", Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss"))
+                keyLic.Close()
             Else
                 keyLicT = My.Computer.Registry.CurrentUser.CreateSubKey("Software\CKIT\BTKIT0010100SWCK2010")
                 keyLicT.SetValue("99", Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss"))
+                keyLicT.Close()
             End If
 
             Return False
@@ -229,6 +234,7 @@ Partial Public Class SwAddin
             End If
 
         End If
+        key.Close()
 
         Return True
     End Function
@@ -238,8 +244,8 @@ Partial Public Class SwAddin
         'アドインコマンドの削除
         iSwApp.RemoveMenu(1, "フィーチャー名寸法名一括変更@ﾕｰﾃｨﾘﾃｨ", "")
 
-        ' DisconnectFromSW repeats the DLL test. If the DLL is present now, it returns before the
-        ' COM release and collection below.
+        ' DisconnectFromSW repeats the DLL test. If the DLL is present now, the ｺﾚｸｼｮﾝｷｯﾄ items are
+        ' left to it, and the COM release and collection below still run.
         If Ckit.g_AddinMenuSW = 1 Then
 
             Dim key As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\CKIT\BTKIT0010100SWCK2010", True)
@@ -249,12 +255,13 @@ Partial Public Class SwAddin
             If key2InfoCKIT <> "" Then
                 If Dir(key2InfoCKIT + "\PririmexSWCKit.dll", vbNormal) <> "" Then
                     Ckit.g_AddinMenuSW = 0
-                    Return True
                 End If
             End If
 
-            iSwApp.RemoveMenu(0, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", "")
-            iSwApp.RemoveMenu(0, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", "")
+            If Ckit.g_AddinMenuSW = 1 Then
+                iSwApp.RemoveMenu(0, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", "")
+                iSwApp.RemoveMenu(0, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", "")
+            End If
 
         End If
 
