@@ -20,10 +20,11 @@ Public Class RenameDialogTests
 
     Private Shared Function DimNames(ByVal swApp As SldWorks, ByVal feature As String) As List(Of String)
         Dim names As New List(Of String)
-        Dim disp As DisplayDimension = CType(Feat(swApp, feature).GetFirstDisplayDimension(), DisplayDimension)
+        Dim owner As Feature = Feat(swApp, feature)
+        Dim disp As DisplayDimension = CType(owner.GetFirstDisplayDimension(), DisplayDimension)
         Do Until disp Is Nothing
             names.Add(disp.GetDimension2(0).Name)
-            disp = CType(Feat(swApp, feature).GetNextDisplayDimension(disp), DisplayDimension)
+            disp = CType(owner.GetNextDisplayDimension(disp), DisplayDimension)
         Loop
         Return names
     End Function
