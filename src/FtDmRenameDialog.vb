@@ -77,7 +77,7 @@ Public Class FtDmRenameDialog
         Dim swFeat As Feature = Nothing
         Dim nextFeat As Feature = Nothing
 
-        Dim refplaneFounf As Boolean = False
+        Dim refplaneFound As Boolean = False
 
         Try
             '最上の親フィーチャー取得
@@ -96,12 +96,12 @@ Public Class FtDmRenameDialog
 
                 ' Once the first RefPlane is seen, the flag stays set. Earlier features only enter
                 ' FeatNameSet for duplicate checks and are never shown. Folders are never shown.
-                If (refplaneFounf = False) _
+                If (refplaneFound = False) _
                         AndAlso (FeatureType = "RefPlane") Then
-                    refplaneFounf = True
+                    refplaneFound = True
                 End If
 
-                If (refplaneFounf = True) _
+                If (refplaneFound = True) _
                         AndAlso (FeatureType.EndsWith("Folder") = False) Then
                     FeatureData = GetFeatureData(swFeat, 1)
                     FeatLevelList.Add(FeatureData)
@@ -238,33 +238,33 @@ Public Class FtDmRenameDialog
 
         Dim PartDimList As List(Of String) = Nothing
         Dim PartDimName As String
-        Dim PartDimCloneName As String
+        Dim DimFullName As String
         Dim Pos1 As Integer
         Dim Pos2 As Integer
 
-        Dim targetswDimParent As String = Nothing
-        Dim swDimParent As String
+        Dim TargetFeatName As String = Nothing
+        Dim DimParentName As String
         Dim swDim As Dimension
         Dim swDisp As DisplayDimension = Nothing
         Dim nextDispDim As DisplayDimension = Nothing
         swDim = Nothing
 
         '寸法表示名の取得
-        targetswDimParent = swFeat.Name
+        TargetFeatName = swFeat.Name
 
         swDisp = CType(swFeat.GetFirstDisplayDimension, DisplayDimension)
 
         Do Until swDisp Is Nothing
             Try
                 swDim = swDisp.GetDimension2(0)
-                PartDimCloneName = swDim.FullName
-                Pos1 = PartDimCloneName.IndexOf("@"c)
-                Pos2 = PartDimCloneName.IndexOf("@"c, Pos1 + 1)
+                DimFullName = swDim.FullName
+                Pos1 = DimFullName.IndexOf("@"c)
+                Pos2 = DimFullName.IndexOf("@"c, Pos1 + 1)
                 ' A full name without two '@' separated by at least one character is skipped.
                 If (Pos2 > -1) AndAlso (Pos1 > -1) AndAlso (Pos2 - Pos1 - 1) > 0 Then
                     PartDimName = swDim.Name
-                    swDimParent = PartDimCloneName.Substring(Pos1 + 1, Pos2 - Pos1 - 1)
-                    If targetswDimParent = swDimParent Then
+                    DimParentName = DimFullName.Substring(Pos1 + 1, Pos2 - Pos1 - 1)
+                    If TargetFeatName = DimParentName Then
                         If PartDimList Is Nothing Then
                             PartDimList = New List(Of String)
                         End If
@@ -295,8 +295,8 @@ Public Class FtDmRenameDialog
                     )
 
         Dim FeatName As String
-        For Each FLArr As FeatureDataClass In FeatLevelArr
-            FeatName = FLArr.FeatName
+        For Each FeatData As FeatureDataClass In FeatLevelArr
+            FeatName = FeatData.FeatName
 
             Dim ExistFlg As Boolean = False
 
@@ -323,8 +323,8 @@ Public Class FtDmRenameDialog
             End If
 
 
-            If FLArr.SubFeatureCount > 0 Then
-                Me.CreateShowFeatList(FLArr.SubFeatureArr, Level + 1, _
+            If FeatData.SubFeatureCount > 0 Then
+                Me.CreateShowFeatList(FeatData.SubFeatureArr, Level + 1, _
                             LocalShowFeatList, LocalShowFeatIndentDic)
             End If
         Next
@@ -333,7 +333,7 @@ Public Class FtDmRenameDialog
 
     Private Sub ShowDgvFeatList()
 
-        Dim swFeatName As String
+        Dim FeatName As String
         Dim TmpFeatNameIndent As Integer
         Dim term As Integer
         ' Rows are only ever added here, never removed, so the grid never has fewer rows than the
@@ -346,20 +346,20 @@ Public Class FtDmRenameDialog
 
         TmpFeatNameIndent = 0
         For term = 0 To Me.ShowFeatList.Count - 1
-            swFeatName = Me.ShowFeatList(term)
-            If Me.ShowFeatIndentDic.TryGetValue(swFeatName, TmpFeatNameIndent) AndAlso TmpFeatNameIndent > 0 Then
+            FeatName = Me.ShowFeatList(term)
+            If Me.ShowFeatIndentDic.TryGetValue(FeatName, TmpFeatNameIndent) AndAlso TmpFeatNameIndent > 0 Then
                 ' Two spaces per indent level. A row at Level 3 gets 4 leading spaces, which the
                 ' CSV import strips before matching.
-                Me.dgvFeat.Rows(term).Cells(0).Value = New String(" "c, TmpFeatNameIndent * 2) & swFeatName
+                Me.dgvFeat.Rows(term).Cells(0).Value = New String(" "c, TmpFeatNameIndent * 2) & FeatName
             Else
-                Me.dgvFeat.Rows(term).Cells(0).Value = swFeatName
+                Me.dgvFeat.Rows(term).Cells(0).Value = FeatName
             End If
         Next
     End Sub
 
     Private Sub ShowDgvDimList()
 
-        Dim TargetswFeatName As String
+        Dim TargetFeatName As String
         Dim DimName As String
         Dim term As Integer
 
@@ -370,10 +370,10 @@ Public Class FtDmRenameDialog
         End If
 
         For term = 0 To Me.ShowDimList.Count - 1
-            TargetswFeatName = Me.ShowDimList(term).Key
+            TargetFeatName = Me.ShowDimList(term).Key
             DimName = Me.ShowDimList(term).Value
             ' The "dimension@feature" text is also the key that CSV import matches against.
-            Me.dgvDim.Rows(term).Cells(0).Value = DimName & "@" & TargetswFeatName
+            Me.dgvDim.Rows(term).Cells(0).Value = DimName & "@" & TargetFeatName
         Next
     End Sub
 
@@ -414,9 +414,9 @@ Public Class FtDmRenameDialog
 
     Private Function FeatureRename() As ResultDataClass
 
-        Dim CorretNewFeatNameDic As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        Dim feat_Itteration_Dic As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
-        Dim NominatedFeatNameDic As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Dim CorrectNewFeatNameDic As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Dim FeatRowIndexDic As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+        Dim ForbiddenFeatNameDic As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Dim ErrorFeatList As New List(Of String)
 
         Dim featname As String = ""
@@ -440,23 +440,23 @@ Public Class FtDmRenameDialog
 
                 If newfeatname.Contains("@") = False Then
                     '禁則文字をチェック
-                    CorretNewFeatNameDic.Add(featname, newfeatname)
-                    feat_Itteration_Dic.Add(featname, term)
+                    CorrectNewFeatNameDic.Add(featname, newfeatname)
+                    FeatRowIndexDic.Add(featname, term)
                 Else
                     'フィーチャー名に禁則文字(@)が含まれている
-                    NominatedFeatNameDic.Add(featname, newfeatname)
+                    ForbiddenFeatNameDic.Add(featname, newfeatname)
                 End If
             End If
         Next
 
         '禁則文字(@)があれば終了
-        If NominatedFeatNameDic.Count > 0 Then
+        If ForbiddenFeatNameDic.Count > 0 Then
             Return New ResultDataClass(False, _
                     "変更後のフィーチャー名に禁則文字(@)が含まれているものがあります。", ErrorFeatList.ToArray)
         End If
 
         '変更後のフィーチャー名が存在しない場合は終了
-        If CorretNewFeatNameDic.Count = 0 Then
+        If CorrectNewFeatNameDic.Count = 0 Then
             Return New ResultDataClass(False, _
                     "変更後のフィーチャー名が設定されていません。", ErrorFeatList.ToArray)
         End If
@@ -464,13 +464,13 @@ Public Class FtDmRenameDialog
         'フィーチャー名重複チェック
         Dim ExistFeatNameSet As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each FeatureName As String In Me.FeatNameSet
-            If CorretNewFeatNameDic.ContainsKey(FeatureName) = False Then
+            If CorrectNewFeatNameDic.ContainsKey(FeatureName) = False Then
                 ExistFeatNameSet.Add(FeatureName)
             End If
         Next
 
         Dim ConflictFeatNameDic As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        For Each pair As KeyValuePair(Of String, String) In CorretNewFeatNameDic
+        For Each pair As KeyValuePair(Of String, String) In CorrectNewFeatNameDic
             If ExistFeatNameSet.Add(pair.Value) = False Then
                 ConflictFeatNameDic.Add(pair.Key, pair.Value)
             End If
@@ -483,7 +483,7 @@ Public Class FtDmRenameDialog
 
         '実行確認
         Dim ProgForm As ProgressForm_Feat = _
-                    New ProgressForm_Feat(Me.swApp, CorretNewFeatNameDic)
+                    New ProgressForm_Feat(Me.swApp, CorrectNewFeatNameDic)
 
         Dim ProgResult As Boolean
         Dim ProgMsg As String
@@ -512,8 +512,8 @@ Public Class FtDmRenameDialog
 
         '対象であっても変更できなったフィーチャーは対象からはずす
         For Each pair As KeyValuePair(Of String, String) In ConflictFeatNameDic
-            If CorretNewFeatNameDic.ContainsKey(pair.Key) Then
-                CorretNewFeatNameDic.Remove(pair.Key)
+            If CorrectNewFeatNameDic.ContainsKey(pair.Key) Then
+                CorrectNewFeatNameDic.Remove(pair.Key)
             End If
         Next
 
@@ -530,13 +530,13 @@ Public Class FtDmRenameDialog
         Dim TmpShowFeatIndentDic As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
         Dim ChangedFeatDimNameDic As New Dictionary(Of String, HashSet(Of String))(StringComparer.OrdinalIgnoreCase)
 
-        For Each pair As KeyValuePair(Of String, String) In CorretNewFeatNameDic
+        For Each pair As KeyValuePair(Of String, String) In CorrectNewFeatNameDic
             featname = pair.Key
             newfeatname = pair.Value
 
             ' The grid row for each renamed feature comes from the row index recorded while
             ' reading the grid, so ShowFeatList and the grid rows must stay in the same order.
-            Me.ShowFeatList(feat_Itteration_Dic(featname)) = newfeatname
+            Me.ShowFeatList(FeatRowIndexDic(featname)) = newfeatname
             If Me.FeatNameSet.Contains(featname) Then
                 TmpFeatNameSet.Add(newfeatname)
                 Me.FeatNameSet.Remove(featname)
@@ -586,7 +586,7 @@ Public Class FtDmRenameDialog
         ' the "dimension@feature" text current.
         For term As Integer = 0 To Me.ShowDimList.Count - 1
             featname = Me.ShowDimList(term).Key
-            If CorretNewFeatNameDic.TryGetValue(featname, newfeatname) Then
+            If CorrectNewFeatNameDic.TryGetValue(featname, newfeatname) Then
                 Me.ShowDimList(term) = _
                         New KeyValuePair(Of String, String)(newfeatname, Me.ShowDimList(term).Value)
             End If
@@ -611,21 +611,21 @@ Public Class FtDmRenameDialog
 
     Private Function DimensionRename() As ResultDataClass
 
-        Dim CorretNewDimNameDicDic As _
+        Dim CorrectNewDimNameDicDic As _
                         New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
-        Dim featCorretNewDimNameDic As Dictionary(Of String, String) = Nothing
+        Dim featCorrectNewDimNameDic As Dictionary(Of String, String) = Nothing
 
-        Dim feat_Itteration_DicDic As _
+        Dim FeatRowIndexDicDic As _
                             New Dictionary(Of String, Dictionary(Of String, Integer))(StringComparer.OrdinalIgnoreCase)
-        Dim featItteration_Dic As Dictionary(Of String, Integer) = Nothing
+        Dim featRowIndexDic As Dictionary(Of String, Integer) = Nothing
 
-        Dim NowFeatDimNameDicDic As _
+        Dim ErrorDimNameDicDic As _
                         New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
-        Dim NowFeatDimNameDic As Dictionary(Of String, String) = Nothing
+        Dim ErrorDimNameDic As Dictionary(Of String, String) = Nothing
 
         Dim ErrorDimList As New List(Of String)
 
-        Dim swFeature As String
+        Dim FeatName As String
         Dim DimName As String
         Dim newDimName As String
         ' Any of these characters in a new dimension name rejects the whole batch.
@@ -639,7 +639,7 @@ Public Class FtDmRenameDialog
             ' A non-string cell value is converted with CStr, and an empty cell becomes "".
             newDimName = CStr(If(Me.dgvDim.Rows(Term).Cells(1).Value, ""))
 
-            swFeature = Me.ShowDimList(Term).Key
+            FeatName = Me.ShowDimList(Term).Key
             DimName = Me.ShowDimList(Term).Value
 
             If newDimName.Length = 0 Then
@@ -655,38 +655,38 @@ Public Class FtDmRenameDialog
                 DimNameCharIdx = newDimName.IndexOfAny(KinsokuMozi)
                 If DimNameCharIdx = -1 Then
                     '禁則文字をチェック
-                    If CorretNewDimNameDicDic.TryGetValue(swFeature, featCorretNewDimNameDic) = False Then
-                        featCorretNewDimNameDic = _
+                    If CorrectNewDimNameDicDic.TryGetValue(FeatName, featCorrectNewDimNameDic) = False Then
+                        featCorrectNewDimNameDic = _
                                 New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                        CorretNewDimNameDicDic.Add(swFeature, featCorretNewDimNameDic)
+                        CorrectNewDimNameDicDic.Add(FeatName, featCorrectNewDimNameDic)
 
-                        featItteration_Dic = _
+                        featRowIndexDic = _
                                 New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
-                        feat_Itteration_DicDic.Add(swFeature, featItteration_Dic)
+                        FeatRowIndexDicDic.Add(FeatName, featRowIndexDic)
                     End If
-                    featCorretNewDimNameDic.Add(DimName, newDimName)
-                    featItteration_Dic.Add(DimName, Term)
+                    featCorrectNewDimNameDic.Add(DimName, newDimName)
+                    featRowIndexDic.Add(DimName, Term)
                 Else
                     '寸法名に禁則文字(@+-=)が含まれている
-                    If NowFeatDimNameDicDic.TryGetValue(swFeature, NowFeatDimNameDic) = False Then
-                        NowFeatDimNameDic = _
+                    If ErrorDimNameDicDic.TryGetValue(FeatName, ErrorDimNameDic) = False Then
+                        ErrorDimNameDic = _
                                     New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                        NowFeatDimNameDicDic.Add(swFeature, NowFeatDimNameDic)
+                        ErrorDimNameDicDic.Add(FeatName, ErrorDimNameDic)
                     End If
 
-                    NowFeatDimNameDic.Add(DimName, newDimName)
+                    ErrorDimNameDic.Add(DimName, newDimName)
                 End If
             End If
         Next
 
         '禁則文字(@+-=)があれば終了
-        If NowFeatDimNameDicDic.Count > 0 Then
+        If ErrorDimNameDicDic.Count > 0 Then
             Return New ResultDataClass(False, _
                     "変更後の寸法名に禁則文字(@+-=)が含まれているものがあります。", ErrorDimList.ToArray)
         End If
 
 
-        If CorretNewDimNameDicDic.Count = 0 Then
+        If CorrectNewDimNameDicDic.Count = 0 Then
             Return New ResultDataClass(False, _
                         "変更後の寸法名の設定がされていません。", ErrorDimList.ToArray)
         End If
@@ -694,30 +694,30 @@ Public Class FtDmRenameDialog
         '寸法名重複チェック
         Dim ExistDimNameSet As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Dim FeatDimOrgNameSet As HashSet(Of String) = Nothing
-        For Each pair_swFeatureNameDic As KeyValuePair(Of String, Dictionary(Of String, String)) In CorretNewDimNameDicDic
-            swFeature = pair_swFeatureNameDic.Key
-            featCorretNewDimNameDic = pair_swFeatureNameDic.Value
+        For Each pair_swFeatureNameDic As KeyValuePair(Of String, Dictionary(Of String, String)) In CorrectNewDimNameDicDic
+            FeatName = pair_swFeatureNameDic.Key
+            featCorrectNewDimNameDic = pair_swFeatureNameDic.Value
             ' Item throws if the feature has no entry in FeatDimNameDic.
-            FeatDimOrgNameSet = Me.FeatDimNameDic.Item(swFeature)
+            FeatDimOrgNameSet = Me.FeatDimNameDic.Item(FeatName)
 
             '変更しない寸法名を既存の寸法名セットに追加
             For Each DimOrgName As String In FeatDimOrgNameSet
-                If featCorretNewDimNameDic.ContainsKey(DimOrgName) = False Then
+                If featCorrectNewDimNameDic.ContainsKey(DimOrgName) = False Then
                     ExistDimNameSet.Add(DimOrgName)
                 End If
             Next DimOrgName
 
             '寸法名重複があるか調べる
-            For Each pair_DimNewNameDic As KeyValuePair(Of String, String) In featCorretNewDimNameDic
+            For Each pair_DimNewNameDic As KeyValuePair(Of String, String) In featCorrectNewDimNameDic
                 If ExistDimNameSet.Add(pair_DimNewNameDic.Value) = False Then
                     '重複がある場合は寸法変更できない寸法として一覧に追加
-                    If NowFeatDimNameDicDic.TryGetValue(swFeature, NowFeatDimNameDic) = False Then
-                        NowFeatDimNameDic = _
+                    If ErrorDimNameDicDic.TryGetValue(FeatName, ErrorDimNameDic) = False Then
+                        ErrorDimNameDic = _
                                     New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                        NowFeatDimNameDicDic.Add(swFeature, NowFeatDimNameDic)
+                        ErrorDimNameDicDic.Add(FeatName, ErrorDimNameDic)
                     End If
 
-                    NowFeatDimNameDic.Add(pair_DimNewNameDic.Key, pair_DimNewNameDic.Value)
+                    ErrorDimNameDic.Add(pair_DimNewNameDic.Key, pair_DimNewNameDic.Value)
                 End If
             Next pair_DimNewNameDic
 
@@ -725,7 +725,7 @@ Public Class FtDmRenameDialog
 
         Next pair_swFeatureNameDic
 
-        If NowFeatDimNameDicDic.Count > 0 Then
+        If ErrorDimNameDicDic.Count > 0 Then
             Return New ResultDataClass(False, _
                         "変更後の寸法名が既存の寸法名と重複しています。", ErrorDimList.ToArray)
         End If
@@ -733,7 +733,7 @@ Public Class FtDmRenameDialog
 
         '実行確認
         Dim ProgForm As ProgressForm_Dim = _
-                    New ProgressForm_Dim(Me.swApp, CorretNewDimNameDicDic, Me.FeatDimNameDic)
+                    New ProgressForm_Dim(Me.swApp, CorrectNewDimNameDicDic, Me.FeatDimNameDic)
 
         Dim ProgResult As Boolean
         Dim ProgMsg As String
@@ -745,7 +745,7 @@ Public Class FtDmRenameDialog
             ProgMsg = ProgForm.ResultMessage
             ' The progress form's failures replace the earlier rejection map, which is empty at
             ' this point.
-            NowFeatDimNameDicDic = ProgForm.ErrorFeatDic
+            ErrorDimNameDicDic = ProgForm.ErrorFeatDic
             ErrorDimList = ProgForm.ErrorStrList
 
             ProgForm.Close()
@@ -762,29 +762,29 @@ Public Class FtDmRenameDialog
 
 
         '対象であっても変更できなったフィーチャーは対象からはずす
-        For Each pair_swFeatureNameDic As KeyValuePair(Of String, Dictionary(Of String, String)) In NowFeatDimNameDicDic
-            swFeature = pair_swFeatureNameDic.Key
-            NowFeatDimNameDic = pair_swFeatureNameDic.Value
+        For Each pair_swFeatureNameDic As KeyValuePair(Of String, Dictionary(Of String, String)) In ErrorDimNameDicDic
+            FeatName = pair_swFeatureNameDic.Key
+            ErrorDimNameDic = pair_swFeatureNameDic.Value
 
             ' A failure entry with Nothing as its value drops the whole feature from the update.
             ' Otherwise only the listed dimensions are dropped.
-            If CorretNewDimNameDicDic.TryGetValue(swFeature, featCorretNewDimNameDic) Then
+            If CorrectNewDimNameDicDic.TryGetValue(FeatName, featCorrectNewDimNameDic) Then
 
-                If NowFeatDimNameDic IsNot Nothing Then
+                If ErrorDimNameDic IsNot Nothing Then
 
-                    For Each pair_DimNewNameDic As KeyValuePair(Of String, String) In NowFeatDimNameDic
+                    For Each pair_DimNewNameDic As KeyValuePair(Of String, String) In ErrorDimNameDic
                         '対象の寸法のうち変更に失敗した寸法を対象から外す
-                        If featCorretNewDimNameDic.ContainsKey(pair_DimNewNameDic.Key) Then
-                            featCorretNewDimNameDic.Remove(pair_DimNewNameDic.Key)
+                        If featCorrectNewDimNameDic.ContainsKey(pair_DimNewNameDic.Key) Then
+                            featCorrectNewDimNameDic.Remove(pair_DimNewNameDic.Key)
                         End If
                     Next pair_DimNewNameDic
 
-                    If featCorretNewDimNameDic.Count = 0 Then
-                        CorretNewDimNameDicDic.Remove(swFeature)
+                    If featCorrectNewDimNameDic.Count = 0 Then
+                        CorrectNewDimNameDicDic.Remove(FeatName)
                     End If
 
                 Else
-                    CorretNewDimNameDicDic.Remove(swFeature)
+                    CorrectNewDimNameDicDic.Remove(FeatName)
                 End If
             End If
         Next
@@ -792,24 +792,23 @@ Public Class FtDmRenameDialog
         ' Same two-phase update as for features, so chained renames inside one feature do not
         ' remove a name that was just added. The set is cleared per feature.
         Dim ChangedDimNameSet As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        Dim featItterationDic As Dictionary(Of String, Integer) = Nothing
 
-        For Each pair_swFeatureNameDic As KeyValuePair(Of String, Dictionary(Of String, String)) In CorretNewDimNameDicDic
-            swFeature = pair_swFeatureNameDic.Key
-            featCorretNewDimNameDic = pair_swFeatureNameDic.Value
+        For Each pair_swFeatureNameDic As KeyValuePair(Of String, Dictionary(Of String, String)) In CorrectNewDimNameDicDic
+            FeatName = pair_swFeatureNameDic.Key
+            featCorrectNewDimNameDic = pair_swFeatureNameDic.Value
 
-            featItterationDic = feat_Itteration_DicDic(swFeature)
+            featRowIndexDic = FeatRowIndexDicDic(FeatName)
 
             '寸法リスト1
-            For Each pair_DimNewNameDic As KeyValuePair(Of String, String) In featCorretNewDimNameDic
+            For Each pair_DimNewNameDic As KeyValuePair(Of String, String) In featCorrectNewDimNameDic
                 DimName = pair_DimNewNameDic.Key
                 newDimName = pair_DimNewNameDic.Value
 
-                Me.ShowDimList(featItterationDic(DimName)) = _
-                        New KeyValuePair(Of String, String)(swFeature, newDimName)
+                Me.ShowDimList(featRowIndexDic(DimName)) = _
+                        New KeyValuePair(Of String, String)(FeatName, newDimName)
 
                 '寸法リスト2
-                FeatDimOrgNameSet = Me.FeatDimNameDic(swFeature)
+                FeatDimOrgNameSet = Me.FeatDimNameDic(FeatName)
                 If FeatDimOrgNameSet.Contains(DimName) Then
                     ChangedDimNameSet.Add(newDimName)
                     FeatDimOrgNameSet.Remove(DimName)
@@ -868,8 +867,7 @@ Public Class FtDmRenameDialog
         ' Uses default case-sensitive keys, so CSV names must match the grid text exactly apart
         ' from leading spaces. The first row wins for repeated names.
         Dim DgvDataDic As New Dictionary(Of String, Integer)
-        Dim targetswDgvDataName As String
-        Dim swdgvdatacloningname As String
+        Dim targetDgvDataName As String
 
         Dim targetDgv As DataGridView
         If Me.tclFtDmTab.SelectedTab.Text = "フィーチャー" Then
@@ -880,27 +878,25 @@ Public Class FtDmRenameDialog
 
 
         For term As Integer = 0 To targetDgv.RowCount - 1
-            swdgvdatacloningname = TryCast(targetDgv.Rows(term).Cells(0).Value, String)
-            If swdgvdatacloningname Is Nothing Then
-                swdgvdatacloningname = ""
+            targetDgvDataName = TryCast(targetDgv.Rows(term).Cells(0).Value, String)
+            If targetDgvDataName Is Nothing Then
+                targetDgvDataName = ""
             End If
-
-            targetswDgvDataName = swdgvdatacloningname
             ' Strips the indentation added by ShowDgvFeatList so that nested features match plain
             ' CSV names.
-            If targetswDgvDataName.StartsWith(" ") Then
-                targetswDgvDataName = targetswDgvDataName.TrimStart(" "c)
+            If targetDgvDataName.StartsWith(" ") Then
+                targetDgvDataName = targetDgvDataName.TrimStart(" "c)
             End If
 
-            If targetswDgvDataName.Length = 0 Then
+            If targetDgvDataName.Length = 0 Then
                 Continue For
             End If
 
-            If DgvDataDic.ContainsKey(targetswDgvDataName) = True Then
+            If DgvDataDic.ContainsKey(targetDgvDataName) = True Then
                 Continue For
             End If
 
-            DgvDataDic.Add(targetswDgvDataName, term)
+            DgvDataDic.Add(targetDgvDataName, term)
 
         Next term
 
@@ -909,9 +905,9 @@ Public Class FtDmRenameDialog
         Dim TargetIndex As Integer
         TargetIndex = 0
 
-        For Each pair_swdgvfeatname As KeyValuePair(Of String, String) In CSVData
-            DgvDataName = pair_swdgvfeatname.Key
-            DgvNewStr = pair_swdgvfeatname.Value
+        For Each CSVPair As KeyValuePair(Of String, String) In CSVData
+            DgvDataName = CSVPair.Key
+            DgvNewStr = CSVPair.Value
 
             ' CSV names with no matching row are ignored. A later CSV line for the same name
             ' overwrites an earlier one.
@@ -986,8 +982,7 @@ Public Class FtDmRenameDialog
         End Using
 
         Try
-            Dim dgvdata As List(Of KeyValuePair(Of String, String)) = _
-                    New List(Of KeyValuePair(Of String, String))
+            Dim dgvdata As List(Of KeyValuePair(Of String, String))
             If Me.tclFtDmTab.SelectedTab.Text = "フィーチャー" Then
                 dgvdata = Me.GetGridData(Me.dgvFeat)
             Else
@@ -1011,8 +1006,8 @@ Public Class FtDmRenameDialog
         ' Capacity is one more than the row count to hold the header row.
         Dim ReturnCollection As New List(Of KeyValuePair(Of String, String))(dgv.RowCount + 1)
 
-        Dim sw1 As String
-        Dim sw2 As String
+        Dim CurrentName As String
+        Dim NewName As String
 
         '先頭行に見出し追加
         ReturnCollection.Add(New KeyValuePair(Of String, String) _
@@ -1020,16 +1015,16 @@ Public Class FtDmRenameDialog
 
         '2行目以降にグリッドデータ
         For Term As Integer = 0 To dgv.RowCount - 1
-            sw1 = TryCast(dgv.Rows(Term).Cells(0).Value, String)
-            If sw1 Is Nothing Then
-                sw1 = ""
+            CurrentName = TryCast(dgv.Rows(Term).Cells(0).Value, String)
+            If CurrentName Is Nothing Then
+                CurrentName = ""
             End If
-            sw2 = TryCast(dgv.Rows(Term).Cells(1).Value, String)
-            If sw2 Is Nothing Then
-                sw2 = ""
+            NewName = TryCast(dgv.Rows(Term).Cells(1).Value, String)
+            If NewName Is Nothing Then
+                NewName = ""
             End If
 
-            ReturnCollection.Add(New KeyValuePair(Of String, String)(sw1, sw2))
+            ReturnCollection.Add(New KeyValuePair(Of String, String)(CurrentName, NewName))
         Next Term
 
         Return ReturnCollection
