@@ -91,7 +91,7 @@ Public Class ProgressForm_Dim
         Dim errFeatDimDic As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
         Dim FeatDimDic As Dictionary(Of String, String) = Nothing
         Dim errDimDic As Dictionary(Of String, String) = Nothing
-        Dim errFeatNameList As New List(Of String)
+        Dim errStrList As New List(Of String)
         Dim vConflictingNames As HashSet(Of String) = Nothing
         Dim oldFeatName As String
         Dim strKey As String
@@ -99,13 +99,12 @@ Public Class ProgressForm_Dim
         Dim NewDimName As String
         Dim dummyDimName As String = ""
         ' Taken once per run, so every temporary name in this run shares the same timestamp.
-        Dim utcString As String = Now.ToString("yyyyMMddHHmmss")
-        Dim progCount As Integer = 0
+        Dim timeStamp As String = Now.ToString("yyyyMMddHHmmss")
         ' Keyed by the temporary name, with the value holding the parameter key and the intended
         ' new name. Add throws on a duplicate key, and the Clear after each feature's second pass
         ' keeps one feature's entries from meeting the next feature's.
         Dim avoidConflictDimKeyValueDic As New Dictionary(Of String, KeyValuePair(Of String, String))(StringComparer.OrdinalIgnoreCase)
-        Dim OldProgCount As Integer = -1
+        Dim progCount As Integer = -1
         Dim sw As Stopwatch = Stopwatch.StartNew()
         Try
             swPart = TryCast(swApp.ActiveDoc, ModelDoc2)
@@ -123,11 +122,11 @@ Public Class ProgressForm_Dim
                     For Each FeatDimPair In FeatDimDic
                         ' The count covers every dimension, but the report subtracts the parked
                         ' ones. Parked dimensions only count once the second pass renames them.
-                        OldProgCount += 1
+                        progCount += 1
                         ' 進捗状況通知
                         If sw.ElapsedMilliseconds >= 1000 Then
                             ' 進捗通知頻度はおよそ1秒置き
-                            bw.ReportProgress(OldProgCount - avoidConflictDimKeyValueDic.Count)
+                            bw.ReportProgress(progCount - avoidConflictDimKeyValueDic.Count)
                             sw.Restart()
                         End If
                         strKey = FeatDimPair.Key
@@ -151,7 +150,7 @@ Public Class ProgressForm_Dim
                                     ' unchanged, and the check below records it as an error.
                                     For i As Integer = 1 To 100
                                         ' 元の寸法名に「_日付_連番」を付けた文字列を作る
-                                        dummyDimName = oldDimName & "_" & utcString & "_" & i.ToString
+                                        dummyDimName = oldDimName & "_" & timeStamp & "_" & i.ToString
                                         If Not vConflictingNames.Contains(dummyDimName) Then
                                             ' 一時的に名前を変更する
                                             swDim.Name = dummyDimName
@@ -171,7 +170,7 @@ Public Class ProgressForm_Dim
                                         errFeatDimDic.Add(oldFeatName, errDimDic)
                                     End If
                                     errDimDic.Add(strKey, NewDimName)
-                                    errFeatNameList.Add("フィーチャー" & oldFeatName & "の寸法" & strKey & "の名前が変更できません。")
+                                    errStrList.Add("フィーチャー" & oldFeatName & "の寸法" & strKey & "の名前が変更できません。")
                                 End If
                             Catch err As Exception
                                 ' 失敗したらその文字列のkey,value情報をErrorFeatDicに追加
@@ -181,7 +180,7 @@ Public Class ProgressForm_Dim
                                     errFeatDimDic.Add(oldFeatName, errDimDic)
                                 End If
                                 errDimDic.Add(strKey, NewDimName)
-                                errFeatNameList.Add("フィーチャー" & oldFeatName & "の寸法" & strKey & "の名前が変更できません。" & vbCrLf & err.Message)
+                                errStrList.Add("フィーチャー" & oldFeatName & "の寸法" & strKey & "の名前が変更できません。" & vbCrLf & err.Message)
                             End Try
                         Catch err As Exception
                             ' 失敗したらその文字列のkey,value情報をErrorFeatDicに追加
@@ -191,7 +190,7 @@ Public Class ProgressForm_Dim
                                 errFeatDimDic.Add(oldFeatName, errDimDic)
                             End If
                             errDimDic.Add(strKey, NewDimName)
-                            errFeatNameList.Add("フィーチャー" & oldFeatName & "の寸法" & strKey & "が取得できません。" & vbCrLf & err.Message)
+                            errStrList.Add("フィーチャー" & oldFeatName & "の寸法" & strKey & "が取得できません。" & vbCrLf & err.Message)
                         Finally
                             ' Set to Nothing after release so that, if Parameter throws on the
                             ' next pass, this Finally does not release the previous object a
@@ -205,17 +204,17 @@ Public Class ProgressForm_Dim
                     ' 次に変更すべき名前がわかっている寸法名を変更する
                     If avoidConflictDimKeyValueDic.Count > 0 Then
                         ' プログレスバーをその分戻す
-                        OldProgCount -= avoidConflictDimKeyValueDic.Count
+                        progCount -= avoidConflictDimKeyValueDic.Count
                         ' The count is first moved back by the parked total, then raised by one
                         ' per entry, so it ends where the first pass left it. For example, with 4
                         ' dimensions and 1 parked, the first pass adds 4 and reports at most 3.
                         ' The second pass subtracts 1, then adds 1.
                         For Each ConflictPair In avoidConflictDimKeyValueDic
-                            OldProgCount += 1
+                            progCount += 1
                             ' 進捗状況通知
                             If sw.ElapsedMilliseconds >= 1000 Then
                                 ' 進捗通知頻度はおよそ1秒置き
-                                bw.ReportProgress(OldProgCount)
+                                bw.ReportProgress(progCount)
                                 sw.Restart()
                             End If
                             strKey = ConflictPair.Key
@@ -241,7 +240,7 @@ Public Class ProgressForm_Dim
                                             errFeatDimDic.Add(oldFeatName, errDimDic)
                                         End If
                                         errDimDic.Add(ConflictPair.Value.Key, NewDimName)
-                                        errFeatNameList.Add("フィーチャー" & oldFeatName & "の寸法" & ConflictPair.Value.Key & "の名前が変更できません。")
+                                        errStrList.Add("フィーチャー" & oldFeatName & "の寸法" & ConflictPair.Value.Key & "の名前が変更できません。")
                                     End If
                                 Catch err As Exception
                                     ' 失敗したらその文字列のkey,value情報をErrorFeatDicに追加
@@ -251,7 +250,7 @@ Public Class ProgressForm_Dim
                                         errFeatDimDic.Add(oldFeatName, errDimDic)
                                     End If
                                     errDimDic.Add(ConflictPair.Value.Key, NewDimName)
-                                    errFeatNameList.Add("フィーチャー" & oldFeatName & "の寸法" & strKey & "の名前が変更できません。" & vbCrLf & err.Message)
+                                    errStrList.Add("フィーチャー" & oldFeatName & "の寸法" & strKey & "の名前が変更できません。" & vbCrLf & err.Message)
                                 End Try
                             Catch err As Exception
                                 ' 失敗したらその文字列のkey,value情報をErrorFeatDicに追加
@@ -274,7 +273,7 @@ Public Class ProgressForm_Dim
                 Catch err As Exception
                     ' フィーチャーの取得にエラーがある場合
                     If Not errFeatDimDic.TryGetValue(oldFeatName, errDimDic) Then errFeatDimDic.Add(oldFeatName, Nothing)
-                    errFeatNameList.Add("フィーチャー" & oldFeatName & "が取得できません。" & vbCrLf & err.Message)
+                    errStrList.Add("フィーチャー" & oldFeatName & "が取得できません。" & vbCrLf & err.Message)
                 Finally
                     If swFeat IsNot Nothing Then
                         System.Runtime.InteropServices.Marshal.ReleaseComObject(swFeat)
@@ -287,7 +286,7 @@ Public Class ProgressForm_Dim
             resultDoBool = True
             resultDoMessage = "寸法名の変更が終了しました。"
         Catch ex As Exception
-            errFeatNameList.Add("寸法名の変更処理中に例外発生" & vbCrLf & ex.Message & vbCrLf)
+            errStrList.Add("寸法名の変更処理中に例外発生" & vbCrLf & ex.Message & vbCrLf)
             resultDoBool = False
             resultDoMessage = "寸法名の変更処理中に例外発生" & vbCrLf & ex.Message
         Finally
@@ -300,7 +299,7 @@ Public Class ProgressForm_Dim
             ' Set in Finally, so the completion handler gets the tuple even when the loop stopped
             ' on an exception.
             e.Result = Tuple.Create(Of Boolean, String, Dictionary(Of String, Dictionary(Of String, String)), List(Of String))(
-                                        resultDoBool, resultDoMessage, errFeatDimDic, errFeatNameList)
+                                        resultDoBool, resultDoMessage, errFeatDimDic, errStrList)
         End Try
     End Sub
 

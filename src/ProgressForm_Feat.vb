@@ -77,8 +77,7 @@ Public Class ProgressForm_Feat
         Dim swApp As SldWorks = args.Item1
         Dim TargetRenameDic As Dictionary(Of String, String) = args.Item2
 
-        Dim ProcessResult As Tuple(Of Boolean, String, Dictionary(Of String, String), List(Of String)) = Nothing
-        Dim ProcessCancel As Boolean = False
+        Dim ProcessSuccess As Boolean = False
         Dim ResultMessage As String = ""
 
         Dim ErrorDic As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
@@ -86,7 +85,7 @@ Public Class ProgressForm_Feat
         Dim swModel As ModelDoc2 = Nothing
         Dim swPart As PartDoc = Nothing
         Dim swFeat As Feature = Nothing
-        Dim sNewName As String = ""
+        Dim sTmpName As String = ""
         Dim sPreName As String
         ' Set once per run, so all temporary names share one time stamp and differ only by the
         ' trailing counter.
@@ -137,20 +136,20 @@ Public Class ProgressForm_Feat
                             ' the time stamp and a counter from 1 to 100. The wanted name is
                             ' retried once every other rename has run.
                             For n As Integer = 1 To 100
-                                sNewName = sPreName & "_" & sDate & "_" & n.ToString
+                                sTmpName = sPreName & "_" & sDate & "_" & n.ToString
 
-                                swFeat.Name = sNewName
+                                swFeat.Name = sTmpName
 
-                                If swFeat.Name = sNewName Then
-                                    TmpDic.Add(sNewName, kvp)
+                                If swFeat.Name = sTmpName Then
+                                    TmpDic.Add(sTmpName, kvp)
                                     Exit For
                                 End If
 
                             Next
 
-                            ' After 100 failed tries, sNewName holds the last attempt, which the
+                            ' After 100 failed tries, sTmpName holds the last attempt, which the
                             ' feature does not carry, so the entry counts as an error.
-                            If swFeat.Name <> sNewName Then
+                            If swFeat.Name <> sTmpName Then
                                 ErrorDic.Add(sFeatName, sValue)
                                 ErrorStrList.Add("フィーチャー" & sFeatName & "の名前が変更できません。")
                                 Continue For
@@ -241,13 +240,13 @@ Public Class ProgressForm_Feat
             End If
 
             ' True only when both passes finish without an outer exception. It becomes Result.
-            ProcessCancel = True
+            ProcessSuccess = True
 
             ResultMessage = "フィーチャー名の変更が終了しました。"
 
         Catch ex As Exception
             ErrorStrList.Add("フィーチャー名の変更処理中に例外" & Environment.NewLine & ex.Message)
-            ProcessCancel = False
+            ProcessSuccess = False
 
             ResultMessage = "フィーチャー名の変更処理中に例外" & Environment.NewLine & ex.Message
 
@@ -263,7 +262,7 @@ Public Class ProgressForm_Feat
 
             ' Set in Finally, so the completed handler gets a tuple after success and after an
             ' exception.
-            e.Result = Tuple.Create(Of Boolean, String, Dictionary(Of String, String), List(Of String))(ProcessCancel, ResultMessage, ErrorDic, ErrorStrList)
+            e.Result = Tuple.Create(Of Boolean, String, Dictionary(Of String, String), List(Of String))(ProcessSuccess, ResultMessage, ErrorDic, ErrorStrList)
 
         End Try
 
