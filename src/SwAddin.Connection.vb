@@ -182,7 +182,7 @@ Partial Public Class SwAddin
 
 
         'アドインコマンドの登録
-        iSwApp.AddMenuItem4(1, addinID, "フィーチャー名寸法名一括変更@ﾕｰﾃｨﾘﾃｨ", 0, "SWFtDmRename", "", "フィーチャー名寸法名一括変更", "")
+        iSwApp.AddMenuItem4(swDocumentTypes_e.swDocPART, addinID, "フィーチャー名寸法名一括変更@ﾕｰﾃｨﾘﾃｨ", 0, "SWFtDmRename", "", "フィーチャー名寸法名一括変更", "")
 
         ' 起動キーに書き込み
 
@@ -224,11 +224,11 @@ Partial Public Class SwAddin
             ' The items are added only when "06" is empty or its folder lacks PririmexSWCKit.dll.
             ' Otherwise the flag is set to 0 and DisconnectFromSW removes nothing.
             If key2InfoCKIT = "" Then
-                iSwApp.AddMenuItem3(0, addinID, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", -1, "PririmexLHenkyaku", "", "コレクションキットツール", "")
-                iSwApp.AddMenuItem3(0, addinID, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", -1, "PririmexLkcheck", "", "コレクションキットツール", "")
+                iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", -1, "PririmexLHenkyaku", "", "コレクションキットツール", "")
+                iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", -1, "PririmexLkcheck", "", "コレクションキットツール", "")
             ElseIf Dir(key2InfoCKIT + "\PririmexSWCKit.dll", vbNormal) = "" Then
-                iSwApp.AddMenuItem3(0, addinID, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", -1, "PririmexLHenkyaku", "", "コレクションキットツール", "")
-                iSwApp.AddMenuItem3(0, addinID, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", -1, "PririmexLkcheck", "", "コレクションキットツール", "")
+                iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", -1, "PririmexLHenkyaku", "", "コレクションキットツール", "")
+                iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", -1, "PririmexLkcheck", "", "コレクションキットツール", "")
             Else
                 Ckit.g_AddinMenuSW = 0
             End If
@@ -242,7 +242,7 @@ Partial Public Class SwAddin
     Public Function DisconnectFromSW() As Boolean Implements SolidWorks.Interop.swpublished.SwAddin.DisconnectFromSW
 
         'アドインコマンドの削除
-        iSwApp.RemoveMenu(1, "フィーチャー名寸法名一括変更@ﾕｰﾃｨﾘﾃｨ", "")
+        iSwApp.RemoveMenu(swDocumentTypes_e.swDocPART, "フィーチャー名寸法名一括変更@ﾕｰﾃｨﾘﾃｨ", "")
 
         ' DisconnectFromSW repeats the DLL test. If the DLL is present now, the ｺﾚｸｼｮﾝｷｯﾄ items are
         ' left to it, and the COM release and collection below still run.
@@ -259,8 +259,8 @@ Partial Public Class SwAddin
             End If
 
             If Ckit.g_AddinMenuSW = 1 Then
-                iSwApp.RemoveMenu(0, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", "")
-                iSwApp.RemoveMenu(0, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", "")
+                iSwApp.RemoveMenu(swDocumentTypes_e.swDocNONE, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", "")
+                iSwApp.RemoveMenu(swDocumentTypes_e.swDocNONE, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", "")
             End If
 
         End If
