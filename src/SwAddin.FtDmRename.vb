@@ -60,10 +60,10 @@ Partial Public Class SwAddin
         '### 2016/9/2 ユーザー用設定ファイルパスチェック処理追加 ここから ###
 
         'dll配置コンポーネントフォルダパス取得
-        Dim sDllFolderPath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
+        Dim sDllPath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
 
         '設定ファイルパス取得 ※文字列で "\" と "/" が混在しているための対応
-        Dim SettingFilePath As String = System.IO.Path.GetDirectoryName(sDllFolderPath) + "\setting.xml"
+        Dim SettingFilePath As String = System.IO.Path.GetDirectoryName(sDllPath) + "\setting.xml"
 
         Dim LogFilePath As String = ""
 
