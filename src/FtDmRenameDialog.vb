@@ -694,9 +694,9 @@ Public Class FtDmRenameDialog
         '寸法名重複チェック
         Dim ExistDimNameSet As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Dim FeatDimOrgNameSet As HashSet(Of String) = Nothing
-        For Each pair_swFeatureNameDic As KeyValuePair(Of String, Dictionary(Of String, String)) In CorrectNewDimNameDicDic
-            FeatName = pair_swFeatureNameDic.Key
-            featCorrectNewDimNameDic = pair_swFeatureNameDic.Value
+        For Each pair_FeatNameDic As KeyValuePair(Of String, Dictionary(Of String, String)) In CorrectNewDimNameDicDic
+            FeatName = pair_FeatNameDic.Key
+            featCorrectNewDimNameDic = pair_FeatNameDic.Value
             ' Item throws if the feature has no entry in FeatDimNameDic.
             FeatDimOrgNameSet = Me.FeatDimNameDic.Item(FeatName)
 
@@ -723,7 +723,7 @@ Public Class FtDmRenameDialog
 
             ExistDimNameSet.Clear()
 
-        Next pair_swFeatureNameDic
+        Next pair_FeatNameDic
 
         If ErrorDimNameDicDic.Count > 0 Then
             Return New ResultDataClass(False, _
@@ -762,9 +762,9 @@ Public Class FtDmRenameDialog
 
 
         '対象であっても変更できなったフィーチャーは対象からはずす
-        For Each pair_swFeatureNameDic As KeyValuePair(Of String, Dictionary(Of String, String)) In ErrorDimNameDicDic
-            FeatName = pair_swFeatureNameDic.Key
-            ErrorDimNameDic = pair_swFeatureNameDic.Value
+        For Each pair_FeatNameDic As KeyValuePair(Of String, Dictionary(Of String, String)) In ErrorDimNameDicDic
+            FeatName = pair_FeatNameDic.Key
+            ErrorDimNameDic = pair_FeatNameDic.Value
 
             ' A failure entry with Nothing as its value drops the whole feature from the update.
             ' Otherwise only the listed dimensions are dropped.
@@ -793,9 +793,9 @@ Public Class FtDmRenameDialog
         ' remove a name that was just added. The set is cleared per feature.
         Dim ChangedDimNameSet As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
-        For Each pair_swFeatureNameDic As KeyValuePair(Of String, Dictionary(Of String, String)) In CorrectNewDimNameDicDic
-            FeatName = pair_swFeatureNameDic.Key
-            featCorrectNewDimNameDic = pair_swFeatureNameDic.Value
+        For Each pair_FeatNameDic As KeyValuePair(Of String, Dictionary(Of String, String)) In CorrectNewDimNameDicDic
+            FeatName = pair_FeatNameDic.Key
+            featCorrectNewDimNameDic = pair_FeatNameDic.Value
 
             featRowIndexDic = FeatRowIndexDicDic(FeatName)
 
@@ -818,7 +818,7 @@ Public Class FtDmRenameDialog
             '寸法リスト2
             FeatDimOrgNameSet.UnionWith(ChangedDimNameSet)
             ChangedDimNameSet.Clear()
-        Next pair_swFeatureNameDic
+        Next pair_FeatNameDic
 
 
         '寸法リストの再表示
